@@ -77,7 +77,7 @@ Public Class frmExportData
                 mStrResponse = sr3.ReadToEnd().Trim()
                 sr3.Close()
             End Using
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             ' An HTTP error status arrives as a WebException, so the status code and error body
             ' are taken from its response rather than lost.
             mStatusCode = DirectCast(ex.Response, HttpWebResponse).StatusCode

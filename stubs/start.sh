@@ -11,7 +11,7 @@ run=$PWD/run
 mkdir -p "$run/site"
 for p in SqlServer Site; do dotnet build -v q -nologo "$p/$p.vbproj" > "$run/build-$p.log" || { cat "$run/build-$p.log"; exit 1; }; done
 if [ ! -f "$run/site.pfx" ]; then
-  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Ordering site stand-in CA" -keyout "$run/ca.key" -out "$run/ca.crt" 2> /dev/null
+  openssl req -x509 -newkey rsa:2048 -nodes -days 3650 -subj "/CN=Ordering site stand-in CA $(date +%s%N)" -keyout "$run/ca.key" -out "$run/ca.crt" 2> /dev/null
   openssl req -newkey rsa:2048 -nodes -subj "/CN=www.upload-host.example" -keyout "$run/site.key" -out "$run/site.csr" 2> /dev/null
   openssl x509 -req -days 3650 -in "$run/site.csr" -CA "$run/ca.crt" -CAkey "$run/ca.key" -CAcreateserial -out "$run/site.crt" \
     -extfile <(printf "subjectAltName=DNS:www.upload-host.example\nextendedKeyUsage=serverAuth") 2> /dev/null
