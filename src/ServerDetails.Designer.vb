@@ -129,7 +129,6 @@ Partial Class ServerDetails
         '
         'ServerDetails
         '
-        Me.AcceptButton = Me.btnSave
         Me.ClientSize = New System.Drawing.Size(370, 240)
         Me.Controls.Add(Me.lblServer)
         Me.Controls.Add(Me.txtServer)

@@ -24,8 +24,7 @@ Module modGlobal
             lBuilder.InitialCatalog = lDetail(1).Trim
             lBuilder.UserID = lDetail(2).Trim
             lBuilder.Password = lDetail(3)
-            If db.State = ConnectionState.Open Then db.Close()
-            db.ConnectionString = lBuilder.ConnectionString
+            db = New SqlClient.SqlConnection(lBuilder.ConnectionString)
             db.Open()
             Return True
         Catch ex As Exception
