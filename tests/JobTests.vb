@@ -122,7 +122,7 @@ Public Class JobTests
         Dim lItem = lItems("1")
         Assert.Equal({"7", "Company 2", "ABCDE", "A", "2", "86400000"}, {lItem!did, lItem!companydivision, lItem!content, lItem!content1, lItem!cid, lItem("date")}.Select(Function(v) CStr(v)))
         Assert.Equal({1, 0, 0, 0, 0, 1}, Enumerable.Range(1, 6).Select(Function(i) CInt(lItems(CStr(i))!status)))
-        Assert.Equal(Newtonsoft.Json.Linq.JTokenType.Null, lItems("6")!content.Type)
+        Assert.Equal(JTokenType.Null, lItems("6")!content.Type)
     End Sub
 
     <Fact>
