@@ -26,7 +26,7 @@ Module Site
             Using lClient
                 Dim lStream As Stream = lClient.GetStream()
                 Dim lRequest() As String = ReadLine(lStream).Split(" "c)
-                Dim lLength = ReadHeaders(lStream)
+                ReadHeaders(lStream)
                 If lRequest(0) = "CONNECT" Then
                     Write(lStream, "HTTP/1.1 200 Connection established" & vbCrLf & vbCrLf)
                     Dim lTls As New Security.SslStream(lStream)
@@ -34,7 +34,7 @@ Module Site
                     Do
                         lRequest = ReadLine(lTls).Split(" "c)
                         If lRequest.Length < 2 Then Exit Do
-                        lLength = ReadHeaders(lTls)
+                        Dim lLength = ReadHeaders(lTls)
                         Dim lBody(lLength - 1) As Byte
                         Dim lDone = 0
                         While lDone < lLength
