@@ -133,7 +133,7 @@ Public Class frmExportData
                 End Try
 
             End Using
-        Catch ex As WebException
+        Catch ex As WebException When ex.Response IsNot Nothing
             mStatusCode = DirectCast(ex.Response, HttpWebResponse).StatusCode
             mResError = True
             Dim sr3 = New StreamReader(ex.Response.GetResponseStream())
@@ -144,6 +144,8 @@ Public Class frmExportData
                 sr3.Close()
             End Try
         Catch ex As Exception
+            mStrResponse = ex.Message
+            mStatusCode = 5
         End Try
         Return mStrResponse
     End Function
@@ -155,12 +157,14 @@ Public Class frmExportData
 
             Me.mStrResponse = response
         Catch ex As WebException
+            Me.mStrResponse = ex.Message
         End Try
         Return Me.mStrResponse
     End Function
 
     Private Sub frmExportData_Activated(sender As Object, e As EventArgs) Handles Me.Activated
-        ' Every activation sends the form back to the tray through the Resize handler.
+        ' The first activation, at start, sends the form to the tray through the Resize handler.
+        RemoveHandler Me.Activated, AddressOf frmExportData_Activated
         Me.WindowState = FormWindowState.Minimized
         frmExportData_Resize(sender, e)
     End Sub
@@ -173,8 +177,8 @@ Public Class frmExportData
     End Sub
     Private Sub frmExportData_FormClosing(sender As Object, e As FormClosingEventArgs) Handles Me.FormClosing
         Try
-            ' Ends the first running process found under this application's name.
-            Dim process As System.Diagnostics.Process() = System.Diagnostics.Process.GetProcessesByName(gAppName)
+            ' Ends this process when it runs under this application's name; another instance is left running.
+            Dim process As System.Diagnostics.Process() = Array.FindAll(System.Diagnostics.Process.GetProcessesByName(gAppName), Function(p) p.Id = System.Diagnostics.Process.GetCurrentProcess.Id)
             If process.Length > 0 Then
                 process(0).Kill()
             End If
@@ -222,6 +226,7 @@ DataSource:
         Else
             MessageBox.Show("Failed Database Connectivity!!", "DorreTra")
             Application.Exit()
+            Exit Sub
         End If
         ' gBranchCode is written unquoted into the SELECT lists as [did], so it must be a numeric
         ' literal. An empty code ends the program here.
@@ -350,6 +355,7 @@ DataSource:
         mError = True
         If Me.InvokeRequired Then
             Me.Invoke(New ProgramStopDel(AddressOf ProgramStop), lMessage)
+            Exit Sub
         End If
         Me.WindowState = FormWindowState.Normal
 

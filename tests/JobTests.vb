@@ -160,6 +160,9 @@ Public Class JobTests
             Assert.Equal("No Internet Connectivity !!! Try later !", lForm.Label2.Text)
             Assert.True(lForm.lblRed.Visible)
             Assert.False(lForm.TimerAPI.Enabled)
+            ' A post that gets no HTTP response gives its error text and status 5 instead of throwing.
+            Assert.NotEmpty(lForm.PostRequest("https://www.upload-host.example/bulkupdate.php", "{}"))
+            Assert.Equal(5, GetType(frmExportData).GetField("mStatusCode", BindingFlags.NonPublic Or BindingFlags.Instance).GetValue(lForm))
         Finally
             Net.WebRequest.DefaultWebProxy = lProxy
         End Try
@@ -183,32 +186,41 @@ Public Class JobTests
 
     <Fact>
     Public Sub TrayHidesShowsAndClosesTheForm()
-        ' Minimizing needs a window manager. Under one, every activation sends the form back to the
-        ' tray, so the double-click is tried without it, as in the other tests.
+        ' Minimizing needs a window manager. Under one, the first activation sends the form to the tray.
         Using lWindowManager = Process.Start("openbox")
             Try
-                Dim lMinimized = ShowForm()
-                lMinimized.btnMinimize.PerformClick()
-                Assert.True(WaitFor(Function() Not lMinimized.Visible, 20))
-                Assert.Equal(gAppName & " Minimized.", lMinimized.NotifyIconAPI.BalloonTipText)
+                Dim lForm = ShowForm()
+                Assert.True(WaitFor(Function() Not lForm.Visible, 20))
+                ' Mono shows a form hidden while minimized as minimized, so the first double-click only
+                ' restores it; the second shows it, and a form shown again stays.
+                For i = 1 To 2
+                    GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lForm.NotifyIconAPI, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
+                    WaitFor(Function() lForm.Visible, 1)
+                Next
+                Assert.False(WaitFor(Function() Not lForm.Visible, 3))
+                lForm.btnMinimize.PerformClick()
+                Assert.True(WaitFor(Function() Not lForm.Visible, 20))
+                Assert.Equal(gAppName & " Minimized.", lForm.NotifyIconAPI.BalloonTipText)
+                gAppName = "no such process" ' so that FormClosing kills nothing here
+                lForm.NotifyIconAPI.ContextMenu.MenuItems(0).PerformClick()
+                Assert.True(lForm.IsDisposed)
             Finally
                 lWindowManager.Kill()
             End Try
         End Using
-        Dim lForm = ShowForm()
-        lForm.Hide()
-        GetType(NotifyIcon).GetMethod("OnMouseDoubleClick", BindingFlags.NonPublic Or BindingFlags.Instance).Invoke(lForm.NotifyIconAPI, {New MouseEventArgs(MouseButtons.Left, 2, 0, 0, 0)})
-        Assert.True(lForm.Visible)
-        gAppName = "no such process" ' so that FormClosing kills nothing here
-        lForm.NotifyIconAPI.ContextMenu.MenuItems(0).PerformClick()
-        Assert.True(lForm.IsDisposed)
     End Sub
 
     <Fact>
     Public Sub ExitButtonClosesTheForm()
         Dim lForm = ShowForm()
-        gAppName = "no such process" ' so that FormClosing kills nothing here
-        lForm.btnClose.PerformClick()
-        Assert.True(lForm.IsDisposed)
+        ' FormClosing ends only this process: another one under the application's name, here sleep,
+        ' stands for an instance that was already running, and it goes on.
+        gAppName = "sleep"
+        Using lRunning = Process.Start("sleep", "60")
+            lForm.btnClose.PerformClick()
+            Assert.True(lForm.IsDisposed)
+            Assert.False(lRunning.WaitForExit(1000))
+            lRunning.Kill()
+        End Using
     End Sub
 End Class
