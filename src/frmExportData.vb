@@ -13,7 +13,6 @@ Imports System.Security.Cryptography.X509Certificates
 ''' to the ordering site. A timer or the buttons start the upload, which runs on BackgroundWorker1.
 ''' </summary>
 Public Class frmExportData
-#Disable Warning BC42105 ' Function doesn't return a value on all code paths. Are you missing a 'Return' statement?
     ''' <summary>
     ''' Returns True only when the Google home page can be opened. Any exception, including DNS or
     ''' proxy failure, gives False.
@@ -29,7 +28,6 @@ Public Class frmExportData
             Return False
         End Try
     End Function
-#Enable Warning BC42105 ' Function doesn't return a value on all code paths. Are you missing a 'Return' statement?
 
     Dim mTradename As String
     Dim mInterval As Integer
