@@ -664,7 +664,7 @@ DataSource:
         Dim lDict As Dictionary(Of String, Object)
         Dim list As New List(Of Dictionary(Of String, Object))
         ' MaxJsonLength is in characters: 50,000,000.
-        jsSerializer.MaxJsonLength = "50000000"
+        jsSerializer.MaxJsonLength = 50000000
         For Each rows As DataRow In dt.Rows
             lDict = New Dictionary(Of String, Object)
             For Each col As DataColumn In dt.Columns
