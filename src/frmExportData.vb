@@ -71,21 +71,21 @@ Public Class frmExportData
 
             Using response = DirectCast(request.GetResponse(), HttpWebResponse)
                 mStatusCode = response.StatusCode
-                Dim sr3 = New StreamReader(response.GetResponseStream())
-                mStrResponse = sr3.ReadToEnd().Trim()
-                sr3.Close()
+                Dim reader = New StreamReader(response.GetResponseStream())
+                mStrResponse = reader.ReadToEnd().Trim()
+                reader.Close()
             End Using
         Catch ex As WebException When ex.Response IsNot Nothing
             ' An HTTP error status arrives as a WebException, so the status code and error body
             ' are taken from its response rather than lost.
             mStatusCode = DirectCast(ex.Response, HttpWebResponse).StatusCode
             mResError = True
-            Dim sr3 = New StreamReader(ex.Response.GetResponseStream())
+            Dim reader = New StreamReader(ex.Response.GetResponseStream())
             Try
-                mStrResponse = sr3.ReadToEnd()
+                mStrResponse = reader.ReadToEnd()
             Catch ex1 As Exception
             Finally
-                sr3.Close()
+                reader.Close()
             End Try
         Catch ex As Exception
             ' For non-HTTP failures the exception text becomes the return value, so callers log it
@@ -105,13 +105,13 @@ Public Class frmExportData
         ' Each call opens a new connection rather than reusing a pooled one.
         request.KeepAlive = False
 
-        Dim reqString1() As Byte = System.Text.Encoding.UTF8.GetBytes(reqString)
+        Dim reqBytes() As Byte = System.Text.Encoding.UTF8.GetBytes(reqString)
         ' The declared length must equal the byte count of the UTF-8 body, not the character
         ' count.
-        request.ContentLength = reqString1.Length
+        request.ContentLength = reqBytes.Length
 
         Using dataStream As Stream = request.GetRequestStream()
-            dataStream.Write(reqString1, 0, reqString1.Length)
+            dataStream.Write(reqBytes, 0, reqBytes.Length)
         End Using
         If IsDBNull(request) Then
             Throw New ArgumentNullException("request")
@@ -134,12 +134,12 @@ Public Class frmExportData
         Catch ex As WebException When ex.Response IsNot Nothing
             mStatusCode = DirectCast(ex.Response, HttpWebResponse).StatusCode
             mResError = True
-            Dim sr3 = New StreamReader(ex.Response.GetResponseStream())
+            Dim reader = New StreamReader(ex.Response.GetResponseStream())
             Try
-                mStrResponse = sr3.ReadToEnd()
+                mStrResponse = reader.ReadToEnd()
             Catch ex1 As Exception
             Finally
-                sr3.Close()
+                reader.Close()
             End Try
         Catch ex As Exception
             mStrResponse = ex.Message
