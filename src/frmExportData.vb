@@ -43,8 +43,8 @@ Public Class frmExportData
     Dim mUrlCompanyCreate, mUrlItemCreate, mUrlItemStock As String
     Dim mLastUpdatedDate As String
     Dim mBranchcode As String
-    Dim lAllCode As String = ""
-    Dim lLastCustCode As Long = 0
+    Dim mAllCode As String = ""
+    Dim mLastCode As Long = 0
 
     ''' <summary>
     ''' Posts ReqString as UTF-8 JSON and returns the trimmed body. mStatusCode is reset to 0 first,
@@ -482,15 +482,15 @@ DataSource:
             ' This first report is a batch count, not a percentage. Values above 100 are shown as
             ' 1 by ProgressChanged.
             BackgroundWorker1.ReportProgress(ncts)
-            ' lLastCustCode is shared with CreateCompany, so it must be reset to 0 before each
+            ' mLastCode is shared with CreateCompany, so it must be reset to 0 before each
             ' paging loop.
-            lLastCustCode = 0
+            mLastCode = 0
             For lCount = 1 To ncts
                 ' Percentage done: with 3 batches this reports 33, 67 and 100.
                 BackgroundWorker1.ReportProgress(100 / ncts * lCount)
                 ' Keyset paging: each batch starts after the highest pid of the previous one. It
                 ' relies on the same convert(int,pid) ordering as the insert.
-                mStrsql = "select Top " & lRowCount & " * from  zzTmpitemupvdpl where convert(int,pid) > " & lLastCustCode & " order by convert(int,pid)"
+                mStrsql = "select Top " & lRowCount & " * from  zzTmpitemupvdpl where convert(int,pid) > " & mLastCode & " order by convert(int,pid)"
                 dt = gda.ExecuteDataTable(mStrsql)
                 If dt.Rows.Count > 0 Then
                     mJsonStr = JsonConvert.SerializeObject(dt)
@@ -509,13 +509,13 @@ DataSource:
                     ' error and the remaining batches are skipped.
                     dk = JObject.Parse(mStrResponse)
                     dj = dk.SelectToken("productPidsAdded")
-                    lAllCode = String.Join(",", dj)
+                    mAllCode = String.Join(",", dj)
                     ' pid is the last row's value because the batch is ordered by pid.
-                    lLastCustCode = dt.Rows(dt.Rows.Count - 1)!pid.ToString
+                    mLastCode = dt.Rows(dt.Rows.Count - 1)!pid.ToString
                     mJsonStr = ""
                     dt.Dispose()
                     mStrResponse = ""
-                    lAllCode = ""
+                    mAllCode = ""
                     dj.Clear()
                 End If
             Next
@@ -574,12 +574,12 @@ DataSource:
             mStrsql = " update zzTmpCompany set  Name = REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(Name,'""',''),']',')'),'[','('),';',''),'\','/') "
             gda.InsertUpdateDeleteRecord(mStrsql, 0)
             BackgroundWorker1.ReportProgress(ncts)
-            lLastCustCode = 0
+            mLastCode = 0
             For lCount = 1 To ncts
                 BackgroundWorker1.ReportProgress(100 / ncts * lCount)
                 mStrsql = "select Top " & lRowCount & " z.code as [id],isnull(z.name,'') as [name]," &
                 gBranchCode & " as [did],case when z.status='*' or z.flag ='#HIDE' or left(z.name,1) = '~'  or left(z.name,1)='#' then 0 else 1 end as [status] " &
-                " from zzTmpCompany z where z.code > " & lLastCustCode & " order by z.Code"
+                " from zzTmpCompany z where z.code > " & mLastCode & " order by z.Code"
 
                 dt = gda.ExecuteDataTable(mStrsql)
                 If dt.Rows.Count > 0 Then
@@ -592,13 +592,13 @@ DataSource:
                     End If
                     dk = JObject.Parse(mStrResponse)
                     dj = dk.SelectToken("companyIdsAdded")
-                    lAllCode = String.Join(",", dj)
+                    mAllCode = String.Join(",", dj)
                     ' The batch is ordered by code, so the last row holds the highest id sent.
-                    lLastCustCode = dt.Rows(dt.Rows.Count - 1)!id.ToString
+                    mLastCode = dt.Rows(dt.Rows.Count - 1)!id.ToString
                     mJsonStr = ""
                     dt.Dispose()
                     mStrResponse = ""
-                    lAllCode = ""
+                    mAllCode = ""
                     dj.Clear()
                 End If
             Next
