@@ -415,14 +415,14 @@ DataSource:
         Dim lCount As Integer
         Dim lCondition As String = ""
         Dim dt As New DataTable
-        Dim dj As JArray
-        Dim dk As JToken
+        Dim lIdsAdded As JArray
+        Dim lResponse As JToken
         TimerAPI.Interval = mInterval
         ' Batch size for items. Together with the keyset paging below, every batch is at most 1000
         ' rows.
         Dim lRowCount As Integer = 1000 'Number of rows uploaded at a time
 
-        dj = New JArray
+        lIdsAdded = New JArray
         Try
             If Not CheckForInternetConnection() Then
                 CreateTextFile("Errlog_Item.txt", "No Internet Connectivity !!!")
@@ -430,13 +430,13 @@ DataSource:
             End If
         Catch ex As Exception
         End Try
-        Dim tCount, ncts As Integer
+        Dim tCount, lBatchCount As Integer
         tCount = gda.GetRecordsCount("Select count(*) from item with (nolock) where code > 0 ")
         ' Assigning to Integer rounds, so the comparison turns this into a ceiling. 2500 rows: 2.5
         ' rounds to 2, then becomes 3. 2700 rows: 2.7 rounds to 3 and stays 3.
-        ncts = tCount / lRowCount
-        If ncts < (tCount / lRowCount) Then
-            ncts = ncts + 1
+        lBatchCount = tCount / lRowCount
+        If lBatchCount < (tCount / lRowCount) Then
+            lBatchCount = lBatchCount + 1
         End If
         Try
             ' SELECT INTO fails if the table already exists, so any table left from an earlier run
@@ -481,13 +481,13 @@ DataSource:
             gda.InsertUpdateDeleteRecord(mStrsql, 0)
             ' This first report is a batch count, not a percentage. Values above 100 are shown as
             ' 1 by ProgressChanged.
-            BackgroundWorker1.ReportProgress(ncts)
+            BackgroundWorker1.ReportProgress(lBatchCount)
             ' mLastCode is shared with CreateCompany, so it must be reset to 0 before each
             ' paging loop.
             mLastCode = 0
-            For lCount = 1 To ncts
+            For lCount = 1 To lBatchCount
                 ' Percentage done: with 3 batches this reports 33, 67 and 100.
-                BackgroundWorker1.ReportProgress(100 / ncts * lCount)
+                BackgroundWorker1.ReportProgress(100 / lBatchCount * lCount)
                 ' Keyset paging: each batch starts after the highest pid of the previous one. It
                 ' relies on the same convert(int,pid) ordering as the insert.
                 mStrsql = "select Top " & lRowCount & " * from  zzTmpitemupvdpl where convert(int,pid) > " & mLastCode & " order by convert(int,pid)"
@@ -507,16 +507,16 @@ DataSource:
                     End If
                     ' A body that is not a JSON object throws here. The outer Catch then logs the
                     ' error and the remaining batches are skipped.
-                    dk = JObject.Parse(mStrResponse)
-                    dj = dk.SelectToken("productPidsAdded")
-                    mAllCode = String.Join(",", dj)
+                    lResponse = JObject.Parse(mStrResponse)
+                    lIdsAdded = lResponse.SelectToken("productPidsAdded")
+                    mAllCode = String.Join(",", lIdsAdded)
                     ' pid is the last row's value because the batch is ordered by pid.
                     mLastCode = dt.Rows(dt.Rows.Count - 1)!pid.ToString
                     mJsonStr = ""
                     dt.Dispose()
                     mStrResponse = ""
                     mAllCode = ""
-                    dj.Clear()
+                    lIdsAdded.Clear()
                 End If
             Next
 
@@ -537,14 +537,14 @@ DataSource:
     Private Sub CreateCompany()
         Dim lCount As Integer
         Dim dt As New DataTable
-        Dim dj As JArray
-        Dim dk As JToken
+        Dim lIdsAdded As JArray
+        Dim lResponse As JToken
         TimerAPI.Interval = mInterval
         ' Batch size for company groups, paged by code in the same way as items.
         Dim lRowCount As Integer = 200 'Number of rows uploaded at a time
 
 
-        dj = New JArray
+        lIdsAdded = New JArray
         Try
             If Not CheckForInternetConnection() Then
                 CreateTextFile("Errlog_Company.txt", "No Internet Connectivity !!!")
@@ -552,11 +552,11 @@ DataSource:
             End If
         Catch ex As Exception
         End Try
-        Dim tCount, ncts As Integer
+        Dim tCount, lBatchCount As Integer
         tCount = gda.GetRecordsCount("Select count(*) from companygroup with (nolock) where code > 0")
-        ncts = tCount / lRowCount
-        If ncts < (tCount / lRowCount) Then
-            ncts = ncts + 1
+        lBatchCount = tCount / lRowCount
+        If lBatchCount < (tCount / lRowCount) Then
+            lBatchCount = lBatchCount + 1
         End If
         Try
             gda.InsertUpdateDeleteRecord("drop table zzTmpCompany", 0)
@@ -573,10 +573,10 @@ DataSource:
             gda.InsertUpdateDeleteRecord("select * into zzTmpCompany from companygroup with (nolock) where code>0 ", 0)
             mStrsql = " update zzTmpCompany set  Name = REPLACE(REPLACE(REPLACE(REPLACE(REPLACE(Name,'""',''),']',')'),'[','('),';',''),'\','/') "
             gda.InsertUpdateDeleteRecord(mStrsql, 0)
-            BackgroundWorker1.ReportProgress(ncts)
+            BackgroundWorker1.ReportProgress(lBatchCount)
             mLastCode = 0
-            For lCount = 1 To ncts
-                BackgroundWorker1.ReportProgress(100 / ncts * lCount)
+            For lCount = 1 To lBatchCount
+                BackgroundWorker1.ReportProgress(100 / lBatchCount * lCount)
                 mStrsql = "select Top " & lRowCount & " z.code as [id],isnull(z.name,'') as [name]," &
                 gBranchCode & " as [did],case when z.status='*' or z.flag ='#HIDE' or left(z.name,1) = '~'  or left(z.name,1)='#' then 0 else 1 end as [status] " &
                 " from zzTmpCompany z where z.code > " & mLastCode & " order by z.Code"
@@ -590,16 +590,16 @@ DataSource:
                     If CheckStatusErr() Then
                         CreateTextFile("ErrlogResCompany_" & mStatusCode.ToString & ".txt", mJsonStr & vbCrLf & mStrResponse)
                     End If
-                    dk = JObject.Parse(mStrResponse)
-                    dj = dk.SelectToken("companyIdsAdded")
-                    mAllCode = String.Join(",", dj)
+                    lResponse = JObject.Parse(mStrResponse)
+                    lIdsAdded = lResponse.SelectToken("companyIdsAdded")
+                    mAllCode = String.Join(",", lIdsAdded)
                     ' The batch is ordered by code, so the last row holds the highest id sent.
                     mLastCode = dt.Rows(dt.Rows.Count - 1)!id.ToString
                     mJsonStr = ""
                     dt.Dispose()
                     mStrResponse = ""
                     mAllCode = ""
-                    dj.Clear()
+                    lIdsAdded.Clear()
                 End If
             Next
 
